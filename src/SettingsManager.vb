@@ -26,8 +26,8 @@ Public Class SettingsManager
                 SettingsXML = New XmlDocument
                 SettingsXML.Load(SettingsPath & SettingsFilename)
                 x = SettingsXML.SelectSingleNode("//oauthtokens")
-                Token = x.Attributes.Item("token").Value
-                TokenSecret = x.Attributes.Item("tokensecret").Value
+                Token = x.Attributes.ItemOf("token").Value
+                TokenSecret = x.Attributes.ItemOf("tokensecret").Value
                 FilteredItems = New List(Of String)
                 Dim ns As XmlNodeList = SettingsXML.SelectNodes("//filtereditems/filtereditem")
                 For Each node As XmlNode In ns
@@ -42,13 +42,13 @@ Public Class SettingsManager
                 ns = SettingsXML.SelectNodes("//groups/group")
                 For Each node As XmlNode In ns
                     Dim g As New Group
-                    g.Name = node.Attributes.Item("groupname").Value
-                    g.HotKey = node.Attributes.Item("grouphotkey").Value
+                    g.Name = node.Attributes.ItemOf("groupname").Value
+                    g.HotKey = node.Attributes.ItemOf("grouphotkey").Value
                     Dim members As New List(Of GroupMember)
                     For Each m As XmlNode In node.ChildNodes
                         Dim gm As New GroupMember
-                        gm.ScreenName = m.Attributes.Item("screenname").Value
-                        gm.ID = CLng(m.Attributes.Item("id").Value)
+                        gm.ScreenName = m.Attributes.ItemOf("screenname").Value
+                        gm.ID = CLng(m.Attributes.ItemOf("id").Value)
                         members.Add(gm)
                     Next
                     g.Members = members
@@ -63,8 +63,8 @@ Public Class SettingsManager
                 x = SettingsXML.SelectSingleNode("//windowtitle")
                 WindowTitle = x.InnerText
                 x = SettingsXML.SelectSingleNode("//colors")
-                TextColor = CType([Enum].Parse(GetType(ConsoleColor), x.Attributes.Item("textcolor").Value), ConsoleColor)
-                HighlightColor = CType([Enum].Parse(GetType(ConsoleColor), x.Attributes.Item("highlightcolor").Value), ConsoleColor)
+                TextColor = CType([Enum].Parse(GetType(ConsoleColor), x.Attributes.ItemOf("textcolor").Value), ConsoleColor)
+                HighlightColor = CType([Enum].Parse(GetType(ConsoleColor), x.Attributes.ItemOf("highlightcolor").Value), ConsoleColor)
                 x = SettingsXML.SelectSingleNode("//numberoftweets")
                 NumberOfTweets = Convert.ToInt32(x.InnerText)
                 x = SettingsXML.SelectSingleNode("//checkforupdates")
