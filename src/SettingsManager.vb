@@ -107,7 +107,7 @@ Public Class SettingsManager
         NumberOfTweets = 20
         CheckForUpdates = True
         StatusSortOrder = StatusSorter.SortMethod.NewestLast
-        Save()
+        Return Save()
     End Function
     Public Function Save() As Boolean
         Dim sb As New StringBuilder
@@ -145,6 +145,7 @@ Public Class SettingsManager
         SettingsXML = New XmlDocument
         SettingsXML.LoadXml(sb.ToString())
         SettingsXML.Save(SettingsPath & SettingsFilename)
+        Return True
     End Function
 
 

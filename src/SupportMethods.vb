@@ -37,6 +37,7 @@ Public Module SupportMethods
                         FriendIndex = 0
                     End If
                 Case ConsoleKey.Escape
+                    Console.CursorVisible = True
                     Return 0
                 Case ConsoleKey.Enter
                     FriendID = f.ID
@@ -63,6 +64,10 @@ Public Module SupportMethods
 
         If SearchExpression = String.Empty Then 'no search term specified
             FilteredTimeline = _Timeline
+            If FilteredTimeline.Count = 0 Then
+                ConsoleMethods.WriteLine("There were no tweets in the timeline")
+                Return 0
+            End If
         Else 'search for links in the message
             For Each ts As TwitterVB.TwitterStatus In _Timeline
                 Dim m As Match = Regex.Match(ts.Text, SearchExpression)
@@ -110,6 +115,7 @@ Public Module SupportMethods
                 Case ConsoleKey.Escape
                     ConsoleMethods.WriteLine()
                     ConsoleMethods.WriteLine("(cancelled)")
+                    Console.CursorVisible = True
                     Return 0
                 Case ConsoleKey.Enter
                     TweetID = s.ID
@@ -296,7 +302,7 @@ Public Module SupportMethods
 
     Public Sub CheckForUpdates()
         Try
-            Dim page As String = GetWebPage("http://www.updates.example/version.xml")
+            Dim page As String = GetWebPage("https://www.updates.example/version.xml")
             Dim doc As New XmlDocument
             doc.LoadXml(page)
 
@@ -360,7 +366,7 @@ Public Module SupportMethods
             response.Close()
             reader.Close()
         Catch ex As Exception
-            responseString = String.Empty
+            Throw
         End Try
         Return responseString
     End Function
@@ -387,6 +393,7 @@ Public Module SupportMethods
                 stream.Close()
             End Using
         End Using
+        Return True
     End Function
 
     Public Sub ShowErrorMessage()

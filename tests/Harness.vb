@@ -1,7 +1,7 @@
 Imports System.Net
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
-'runs WebStub in this process as the program's HTTP proxy, and gives each test fresh settings and Twitter data
+'runs WebStub in this process as the program's HTTP proxy, trusting its certificate, and gives each test fresh settings and Twitter data
 Public Module Harness
     Public ReadOnly ProgramFolder As String = Path.GetDirectoryName(GetType(SettingsManager).Assembly.Location)
     Public ReadOnly WebFolder As String = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "quitter-tests-web")).FullName
@@ -13,6 +13,7 @@ Public Module Harness
         Dim Server As New Threading.Thread(Sub() WebStub.WebStub.Serve(Listener, WebFolder)) With {.IsBackground = True}
         Server.Start()
         WebRequest.DefaultWebProxy = New WebProxy("http://127.0.0.1:" & CType(Listener.LocalEndpoint, IPEndPoint).Port)
+        Net.ServicePointManager.ServerCertificateValidationCallback = Function(Sender, Certificate, Chain, Errors) Certificate.GetCertHashString() = WebStub.WebStub.Certificate.GetCertHashString()
     End Sub
 
     'default settings signed in as the sample's quietreader, on a fresh copy of stubs/twitter.xml

@@ -53,6 +53,12 @@ Public Class SupportMethodsTests
     End Sub
 
     <Fact>
+    Public Sub SelectTweetFromAnEmptyTimelineChoosesNone()
+        Assert.Contains("There were no tweets in the timeline", Output(Sub() Assert.Equal(0L, SelectTweet())))
+        Assert.Contains("There were no tweets with links in them", Output(Sub() Assert.Equal(0L, SelectTweet("https?://"))))
+    End Sub
+
+    <Fact>
     Public Sub CheckForUpdatesWhenUpToDate()
         File.WriteAllText(Path.Combine(WebFolder, "version.xml"),
             "<quitter><latestversion>" & GetType(SettingsManager).Assembly.GetName().Version.ToString() & "</latestversion></quitter>")
@@ -62,9 +68,9 @@ Public Class SupportMethodsTests
     <Fact>
     Public Sub DownloadFileStaysInTheProgramFolder()
         File.WriteAllText(Path.Combine(WebFolder, "Quitter-9.zip"), "the new version")
-        DownloadFile("http://www.updates.example/Quitter-9.zip", "Quitter-9.zip")
+        DownloadFile("https://www.updates.example/Quitter-9.zip", "Quitter-9.zip")
         Assert.Equal("the new version", File.ReadAllText(Path.Combine(ProgramFolder, "Quitter-9.zip")))
-        Assert.Throws(Of ArgumentException)(Function() DownloadFile("http://www.updates.example/Quitter-9.zip", "../Quitter-9.zip"))
+        Assert.Throws(Of ArgumentException)(Function() DownloadFile("https://www.updates.example/Quitter-9.zip", "../Quitter-9.zip"))
     End Sub
 
     <Fact>
