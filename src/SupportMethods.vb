@@ -356,18 +356,12 @@ Public Module SupportMethods
         End With
         Dim reader As StreamReader = Nothing
         Dim response As HttpWebResponse = Nothing
-        Dim requestResponseStream As Stream
         Dim responseString As String = String.Empty
-        Try
-            response = DirectCast(request.GetResponse(), HttpWebResponse)
-            requestResponseStream = response.GetResponseStream()
-            reader = New StreamReader(requestResponseStream, System.Text.Encoding.UTF8)
-            responseString = reader.ReadToEnd()
-            response.Close()
-            reader.Close()
-        Catch ex As Exception
-            Throw
-        End Try
+        response = DirectCast(request.GetResponse(), HttpWebResponse)
+        reader = New StreamReader(response.GetResponseStream(), System.Text.Encoding.UTF8)
+        responseString = reader.ReadToEnd()
+        response.Close()
+        reader.Close()
         Return responseString
     End Function
 
