@@ -214,7 +214,7 @@ Public Module SupportMethods
 
         If Not _HitsRemaining.HasValue And (_Settings.Token <> String.Empty) Then
             Twitter.AccountMethods.GetAccountInformation()
-            _HitsRemaining = CLng(Twitter.RemainingHits)
+            _HitsRemaining = Twitter.RemainingHits
         End If
         Return Twitter
     End Function
