@@ -37,8 +37,7 @@ Public Module SupportMethods
                         FriendIndex = 0
                     End If
                 Case ConsoleKey.Escape
-                    Console.CursorVisible = True
-                    Return 0
+                    Exit Do
                 Case ConsoleKey.Enter
                     FriendID = f.ID
                     ConsoleMethods.WriteLine()
@@ -115,8 +114,7 @@ Public Module SupportMethods
                 Case ConsoleKey.Escape
                     ConsoleMethods.WriteLine()
                     ConsoleMethods.WriteLine("(cancelled)")
-                    Console.CursorVisible = True
-                    Return 0
+                    Exit Do
                 Case ConsoleKey.Enter
                     TweetID = s.ID
                     ConsoleMethods.WriteLine()
