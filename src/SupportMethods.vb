@@ -352,12 +352,9 @@ Public Module SupportMethods
             .MaximumResponseHeadersLength = 4
             .ContentLength = 0
         End With
-        Dim reader As StreamReader = Nothing
-        Dim response As HttpWebResponse = Nothing
-        Dim responseString As String = String.Empty
-        response = DirectCast(request.GetResponse(), HttpWebResponse)
-        reader = New StreamReader(response.GetResponseStream(), System.Text.Encoding.UTF8)
-        responseString = reader.ReadToEnd()
+        Dim response As HttpWebResponse = DirectCast(request.GetResponse(), HttpWebResponse)
+        Dim reader As New StreamReader(response.GetResponseStream(), System.Text.Encoding.UTF8)
+        Dim responseString As String = reader.ReadToEnd()
         response.Close()
         reader.Close()
         Return responseString
