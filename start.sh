@@ -10,7 +10,7 @@ dotnet build -v q -nologo stubs/WebStub/WebStub.vbproj
 mkdir -p run
 [ -f run/twitter.xml ] || cp stubs/twitter.xml run/twitter.xml
 PORT=${PORT:-8765}
-rm -f run/webstub.pem
+rm -rf run/webstub.pem run/config
 mono stubs/WebStub/bin/Debug/net48/WebStub.exe "$PORT" stubs/www run/webstub.pem &
 WEBSTUB=$!
 trap 'kill $WEBSTUB' EXIT
